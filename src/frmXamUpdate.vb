@@ -332,6 +332,8 @@ Public Class frmXamUpdate
         '移動先が存在しなかったらフォルダを作成
         If Not diCopyTarget.Exists Then
             diCopyTarget.Create()
+            ' Mono keeps the state read by Exists until Refresh; setting Attributes needs the new folder.
+            diCopyTarget.Refresh()
             diCopyTarget.Attributes = diCopyTo.Attributes
         End If
         'コピー元内の全てのファイルを移動先にコピー（上書き許可）
