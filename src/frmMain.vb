@@ -231,15 +231,14 @@ Public Class frmMain
                 rkHKLM.Close()
             End Using
 
-            ' GetValue falls back to an empty string, so Nothing here means the subject key was
-            ' not read at all.
-            If PGDIR_PATH Is Nothing Then
+            ' PGDIR_PATH stays empty when the subject key was not read at all.
+            If PGDIR_PATH = "" Then
                 'アップデート対象の教科のプログラムがインストールされていない場合
                 msg = "Xam" & MYPRODUCT_YEAR & MYSUBJECT_NAMEJ & "がインストールされていません。" & vbCrLf &
                     "インストールしてから実行してください。"
             End If
 
-            ' Every value must be non-empty, and both the package and Ionic.Zip.dll must exist
+            ' Every value must be non-empty, and both the package and the zip library must exist
             ' beside the updater, before the user can continue.
             If _
                 MYSUBJECT_NAME <> "" And
@@ -248,7 +247,7 @@ Public Class frmMain
                 DBDIR_PATH <> "" And
                 PGDIR_PATH <> "" And
                 IO.File.Exists(SAVE_ZIPNAME) And
-                IO.File.Exists(Path.Combine(Application.StartupPath, "Ionic.Zip.dll")) _
+                IO.File.Exists(Path.Combine(Application.StartupPath, SYSTEM_DLLNAME)) _
             Then
                 bBootDone = True
             End If

@@ -19,7 +19,7 @@ Module mdlCommon
 	Public Const MODE_SKIP As String = "SKIP"
 	Public Const MODE_SKIPEVER As String = "SKIPEVER"
 	Public Const SAVE_PASSWORD As String = "YOUR_ZIP_PASSWORD" '暗号化パスワード
-	Public Const SYSTEM_DLLNAME As String = "Ionic.Zip.dll"
+	Public Const SYSTEM_DLLNAME As String = "DotNetZip.dll"
 
 	Public SAVE_ZIPNAME As String = "" 'アップデートファイル名
 	Public MYSUBJECT_CD As String = ""
