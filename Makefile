@@ -2,7 +2,7 @@
 CONFIG = Release
 OUT = src/bin/$(CONFIG)/net48
 MEDIA = $(OUT)
-RUNNER = $(HOME)/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe
+RUNNER = $(shell dotnet nuget locals global-packages -l | sed "s/^global-packages: //")xunit.runner.console/2.9.3/tools/net48/xunit.console.exe
 XVFB = xvfb-run -a -s "-screen 0 1280x1024x24"
 
 build:

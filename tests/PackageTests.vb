@@ -34,6 +34,20 @@ Public Class PackageTests
         Return New GuiRun(sandbox, Path.Combine(host, "FrmMainHost.exe"), arguments)
     End Function
 
+    ''' <summary>次へ on frmMain, then ＯＫ on frmConfirm2nd.</summary>
+    Private Shared Sub StartUpdate(run As GuiRun)
+        run.Press(MainTitle, "Return")
+        run.Press(ConfirmTitle, "Tab", "Return")
+    End Sub
+
+    ''' <summary>アップデートしない on frmMain, confirmed; Xam is restarted.</summary>
+    Private Shared Sub Decline(run As GuiRun)
+        run.Press(MainTitle, "Tab", "Return")
+        run.Answer("アップデートせずに終了しますか？", "Return")
+        run.Answer(Restarts, "Return")
+        run.WaitForExit()
+    End Sub
+
     Private Shared Function Existing(sandbox As Sandbox, relativePath As String) As String
         Dim file As String = Path.Combine(sandbox.Product, relativePath)
         Directory.CreateDirectory(Path.GetDirectoryName(file))
@@ -64,10 +78,7 @@ Public Class PackageTests
         Using sandbox As New Sandbox
             Dim host As String = LayOut(sandbox, "txt/a.txt")
             Using run = Start(sandbox, host, "update.zip M 2.0.0.1 2024")
-                run.Press(MainTitle, "Tab", "Return")
-                run.Answer("アップデートせずに終了しますか？", "Return")
-                run.Answer(Restarts, "Return")
-                run.WaitForExit()
+                Decline(run)
             End Using
             Assert.Equal({"Xam24M_S.exe noupdate"}, sandbox.Started())
             Assert.False(File.Exists(Path.Combine(sandbox.Product, "Data/txt/a.txt")))
@@ -82,8 +93,7 @@ Public Class PackageTests
             Existing(sandbox, "Database/x.mdb")
             Existing(sandbox, "Install/bin/prog.dll")
             Using run = Start(sandbox, host, "update.zip M 2.0.0.1 2024")
-                run.Press(MainTitle, "Return")
-                run.Press(ConfirmTitle, "Tab", "Return")
+                StartUpdate(run)
                 run.Answer(Completed, "Return")
                 run.Answer(Restarts, "Return")
                 run.WaitForExit()
@@ -108,13 +118,29 @@ Public Class PackageTests
             Using run = Start(sandbox, host, "update.zip M 2.0.0.1 2024")
                 run.Press(MainTitle, "Return")
                 run.Press(ConfirmTitle, "Return")
-                run.Press(MainTitle, "Tab", "Return")
-                run.Answer("アップデートせずに終了しますか？", "Return")
-                run.Answer(Restarts, "Return")
-                run.WaitForExit()
+                Decline(run)
             End Using
             Assert.False(File.Exists(Path.Combine(sandbox.Product, "Data/txt/a.txt")))
             Assert.Null(sandbox.MachineValue(InfoKey, "ProductVersion"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AnErrorShowsItsMessageWritesNoVersionAndLeavesTheMainFormOpen()
+        Using sandbox As New Sandbox
+            Dim host As String = LayOut(sandbox)
+            Using zip As New ZipFile With {.Password = "another password"}
+                zip.AddEntry("db/x.mdb", "new")
+                zip.Save(Path.Combine(host, "update.zip"))
+            End Using
+            Using run = Start(sandbox, host, "update.zip M 2.0.0.1 2024")
+                StartUpdate(run)
+                run.Answer("The password did not match.", "Return")
+                Decline(run)
+            End Using
+            Assert.False(File.Exists(Path.Combine(sandbox.Product, "Database/x.mdb")))
+            Assert.Null(sandbox.MachineValue(InfoKey, "ProductVersion"))
+            Assert.Equal({"Xam24M_S.exe noupdate"}, sandbox.Started())
         End Using
     End Sub
 
@@ -125,8 +151,7 @@ Public Class PackageTests
             Dim a = Existing(sandbox, "Template/a.doc"), b = Existing(sandbox, "Template/b.doc")
             Dim c = Existing(sandbox, "Data/txt/c.txt"), d = Existing(sandbox, "Data/txt/d.txt"), e = Existing(sandbox, "Data/txt/e.txt")
             Using run = Start(sandbox, host, "update.zip M 2.0.0.1 2024")
-                run.Press(MainTitle, "Return")
-                run.Press(ConfirmTitle, "Tab", "Return")
+                StartUpdate(run)
                 run.Press(OverwriteTitle, "Return")
                 run.Press(OverwriteTitle, "Tab", "Return")
                 run.Press(OverwriteTitle, "Tab", "Tab", "Return")
@@ -155,8 +180,7 @@ Public Class PackageTests
             Dim a = Existing(sandbox, "Template/a.doc"), b = Existing(sandbox, "Template/b.doc")
             File.WriteAllText(b & ".001", "older")
             Using run = Start(sandbox, host, "update.zip M 2.0.0.1 2024")
-                run.Press(MainTitle, "Return")
-                run.Press(ConfirmTitle, "Tab", "Return")
+                StartUpdate(run)
                 run.Press(OverwriteTitle, "Tab", "Tab", "Tab", "Return")
                 run.Answer("キャンセルされました。", "Return")
                 Assert.Equal("old", File.ReadAllText(a))
