@@ -208,14 +208,6 @@ Friend Class GuiRun
         proc.WaitForExit()
     End Sub
 
-    ''' <summary>True while the program runs and shows no further message box.</summary>
-    Public Function Waiting() As Boolean
-        Thread.Sleep(2000)
-        SyncLock trace
-            Return Not proc.HasExited AndAlso ShowCall.Matches(trace.ToString()).Count = shown
-        End SyncLock
-    End Function
-
     Public Sub Dispose() Implements IDisposable.Dispose
         If Not proc.HasExited Then proc.Kill()
         proc.WaitForExit()
