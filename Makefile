@@ -3,7 +3,8 @@ CONFIG = Release
 OUT = src/bin/$(CONFIG)/net48
 MEDIA = $(OUT)
 RUNNER = $(shell dotnet nuget locals global-packages -l | sed "s/^global-packages: //")xunit.runner.console/2.9.3/tools/net48/xunit.console.exe
-XVFB = xvfb-run -a -s "-screen 0 1280x1024x24"
+# -noreset: Xvfb otherwise resets when its last client leaves, and drops a connection that a program opens then.
+XVFB = xvfb-run -a -s "-screen 0 1280x1024x24 -noreset"
 
 build:
 	gcc -shared -fPIC -O2 -Wall -o stubs/win32/libwin32stub.so stubs/win32/win32stub.c
