@@ -158,7 +158,7 @@ Public Class frmConfirm2nd
                             ' skipped but counted. The data and program branches check only the
                             ' folder.
                             If Not IsUnderFolder(TEMPDIR_PATH & IsAppendSeparator(TEMPDIR_PATH), sPath) OrElse
-                                    Not IsUnderFolder(TEMPDIR_PATH & IsAppendSeparator(TEMPDIR_PATH), Path.Combine(sPath, entry.FileName.Replace("/", Path.DirectorySeparatorChar))) Then
+                                    Not IsUnderFolder(TEMPDIR_PATH & IsAppendSeparator(TEMPDIR_PATH), Path.Combine(sPath, Path.GetFileName(entry.FileName))) Then
                                 nExtractCount += 1
                                 Continue For
                             End If
@@ -174,7 +174,7 @@ Public Class frmConfirm2nd
                                     Continue For
                                 Case "BACKUP", "BACKUPEVER"
                                     'バックアップモードの場合、一個バックアップをとる
-                                    Call FileBackUp(Path.Combine(sPath, entry.FileName.Replace("/", Path.DirectorySeparatorChar)))
+                                    Call FileBackUp(Path.Combine(sPath, Path.GetFileName(entry.FileName)))
                                     entry.Extract(sPath, ExtractExistingFileAction.OverwriteSilently)
                                     Continue For
                                 Case "SKIP", "SKIPEVER"
@@ -398,6 +398,7 @@ Public Class frmConfirm2nd
                 Dim frm As New frmOverwrite
                 frm.sMessage = "'" & sPath & "'はすでに存在します。" & vbCrLf & vbCrLf & "処理を指定してください。"
                 frm.ShowDialog()
+                frm.Dispose()
 
                 ' pb_sResult is read after the dialog closes; an unmatched value leaves the
                 ' entry's action unchanged.

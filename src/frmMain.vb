@@ -141,6 +141,7 @@ Public Class frmMain
                 'Zipに時間がかかる場合があるため10秒は待つ
                 wsMutex.ReleaseMutex()
             Else
+                wsMutex.Close()
                 MsgBox("データベース再構築プログラムの起動中はアップデートできません。", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "Xamアップデート")
                 bFinished = True
                 Close()
@@ -159,6 +160,7 @@ Public Class frmMain
                 'Zipに時間がかかる場合があるため10秒は待つ
                 wsMutex.ReleaseMutex()
             Else
+                wsMutex.Close()
                 MsgBox("データベース再構築プログラムの起動中はアップデートできません。", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "Xamアップデート")
                 bFinished = True
                 Close()
@@ -176,6 +178,7 @@ Public Class frmMain
             If wsMutex.WaitOne(10000, False) = True Then
                 wsMutex.ReleaseMutex()
             Else
+                wsMutex.Close()
                 MsgBox("Webアップデートの起動中はアップデートできません。", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "Xamアップデート")
                 bFinished = True
                 Close()
@@ -193,6 +196,7 @@ Public Class frmMain
             If wsMutex.WaitOne(10000, False) = True Then
                 wsMutex.ReleaseMutex()
             Else
+                wsMutex.Close()
                 MsgBox("Xamが起動中です。Xamのプログラムをすべて終了してから実行してください。", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "Xamアップデート")
                 bFinished = True
                 Close()
@@ -218,7 +222,8 @@ Public Class frmMain
                 Using rkSUB As RegistryKey = rkHKLM.OpenSubKey("SOFTWARE\LANRILOR\Xam" & MYPRODUCT_YEAR & "\" & MYSUBJECT_NAME & "\INFO", RegistryKeyPermissionCheck.Default)
                     If rkSUB IsNot Nothing Then
                         '適用済バージョンの照合
-                        If MYPRODUCT_VER <= rkSUB.GetValue("ProductVersion", "") Then
+                        Dim vApplied As Version = Nothing
+                        If Version.TryParse(CStr(rkSUB.GetValue("ProductVersion", "")), vApplied) AndAlso New Version(MYPRODUCT_VER) <= vApplied Then
                             ' Clearing the subject name makes the readiness check below fail, so
                             ' the already-updated message is shown instead.
                             MYSUBJECT_NAME = ""
@@ -278,6 +283,7 @@ Public Class frmMain
     Private Sub btnNext_Click(sender As Object, e As EventArgs) Handles btnNext.Click
         Dim Screen2 As New frmConfirm2nd
         Screen2.ShowDialog(Me)
+        Screen2.Dispose()
         Me.Visible = True
 
         ' Only the result "OK" ends the updater; any other result leaves this form open.

@@ -106,9 +106,9 @@ Public Class frmXamUpdate
                 End While
                 strary_ver = Split(str_ver, ".", 4, CompareMethod.Text)
                 pvl_SrcXamProgramVer = _
-                    Long.Parse(strary_ver(0)) * 1000000 + _
-                    Long.Parse(strary_ver(1)) * 10000 + _
-                    Long.Parse(strary_ver(2)) * 100 + _
+                    Long.Parse(strary_ver(0)) * 1000000000000000 + _
+                    Long.Parse(strary_ver(1)) * 10000000000 + _
+                    Long.Parse(strary_ver(2)) * 100000 + _
                     Long.Parse(strary_ver(3))
             Else : bln_err = True : Exit Try : End If
 
@@ -123,9 +123,9 @@ Public Class frmXamUpdate
                 End While
                 strary_ver = Split(str_ver, ".", 4, CompareMethod.Text)
                 pvl_SrcWebUpdateVer = _
-                    Long.Parse(strary_ver(0)) * 1000000 + _
-                    Long.Parse(strary_ver(1)) * 10000 + _
-                    Long.Parse(strary_ver(2)) * 100 + _
+                    Long.Parse(strary_ver(0)) * 1000000000000000 + _
+                    Long.Parse(strary_ver(1)) * 10000000000 + _
+                    Long.Parse(strary_ver(2)) * 100000 + _
                     Long.Parse(strary_ver(3))
             Else : bln_err = True : Exit Try : End If
 
@@ -159,11 +159,11 @@ Public Class frmXamUpdate
                        "General"} _
                        (SUBJECT_CODE.IndexOf(pvs_Product.ToUpper.Substring(5, 1)))
 
-            ' GetValue returns Nothing only when the key is absent. If the key exists but the
-            ' value does not, the result is the empty default and passes this check.
+            ' GetValue returns Nothing when the key is absent and the empty default when only the
+            ' value is, so both count as not installed.
             pvs_DstPath = CStr(My.Computer.Registry.GetValue( _
                 rkey_InstallDir, "InstallDir", ""))
-            If pvs_DstPath Is Nothing Then
+            If String.IsNullOrEmpty(pvs_DstPath) Then
                 bln_NotExistInstalledXam = True
                 Exit Try
             End If
@@ -173,7 +173,7 @@ Public Class frmXamUpdate
 
             pvs_DstPathTMPL = CStr(My.Computer.Registry.GetValue( _
                 rkey_InstallDir, "TempDir", ""))
-            If pvs_DstPathTMPL Is Nothing Then
+            If String.IsNullOrEmpty(pvs_DstPathTMPL) Then
                 bln_NotExistInstalledXam = True
                 Exit Try
             End If
@@ -182,7 +182,7 @@ Public Class frmXamUpdate
 
             pvs_DstPathDB = CStr(My.Computer.Registry.GetValue( _
                 rkey_InstallDir, "DatabaseDir", ""))
-            If pvs_DstPathDB Is Nothing Then
+            If String.IsNullOrEmpty(pvs_DstPathDB) Then
                 bln_NotExistInstalledXam = True
                 Exit Try
             End If
@@ -223,9 +223,9 @@ Public Class frmXamUpdate
                     Dim strary_DstVer() As String = _
                         Split(fvi.ProductVersion, ".", 4, CompareMethod.Text)
                     pvl_DstXamProgramVer = _
-                        Long.Parse(strary_DstVer(0)) * 1000000 + _
-                        Long.Parse(strary_DstVer(1)) * 10000 + _
-                        Long.Parse(strary_DstVer(2)) * 100 + _
+                        Long.Parse(strary_DstVer(0)) * 1000000000000000 + _
+                        Long.Parse(strary_DstVer(1)) * 10000000000 + _
+                        Long.Parse(strary_DstVer(2)) * 100000 + _
                         Long.Parse(strary_DstVer(3))
                     ' An equal version is allowed. Only an installed version that is strictly
                     ' newer stops the update.
@@ -248,9 +248,9 @@ Public Class frmXamUpdate
                     Dim strary_DstVer() As String = _
                         Split(fvi.ProductVersion, ".", 4, CompareMethod.Text)
                     pvl_DstWebUpdateVer = _
-                        Long.Parse(strary_DstVer(0)) * 1000000 + _
-                        Long.Parse(strary_DstVer(1)) * 10000 + _
-                        Long.Parse(strary_DstVer(2)) * 100 + _
+                        Long.Parse(strary_DstVer(0)) * 1000000000000000 + _
+                        Long.Parse(strary_DstVer(1)) * 10000000000 + _
+                        Long.Parse(strary_DstVer(2)) * 100000 + _
                         Long.Parse(strary_DstVer(3))
                     If pvl_SrcWebUpdateVer < pvl_DstWebUpdateVer Then
                         bln_DstIsNewVer = True

@@ -66,6 +66,7 @@ Public Class MediaUpdateTests
     <InlineData("Product=XAM24A", SettingsError)>
     <InlineData("program file missing", NotInstalled)>
     <InlineData("web updater missing", NotInstalled)>
+    <InlineData("template folder value missing", NotInstalled)>
     <InlineData("XamProgramVer=1.99.99.99", Newer)>
     <InlineData("WebUpdateVer=1.9", Newer)>
     <InlineData("installed version not four parts", SettingsError)>
@@ -80,6 +81,9 @@ Public Class MediaUpdateTests
                     File.Delete(Path.Combine(sandbox.Install, "Xam24M_S.exe"))
                 Case "web updater missing"
                     File.Delete(Path.Combine(sandbox.Install, "WebUpdateM.exe"))
+                Case "template folder value missing"
+                    Dim values As String = Path.Combine(sandbox.Dir, "registry/LocalMachine/software/lanrilor/xam2024/mathematics/values.xml")
+                    File.WriteAllLines(values, File.ReadAllLines(values).Where(Function(l) Not l.Contains("""TempDir""")))
                 Case "installed version not four parts"
                     File.WriteAllText(Path.Combine(sandbox.Install, "Xam24M_S.exe"), "not a program")
                 Case Else

@@ -77,7 +77,8 @@ Public Class PackageTests
     Public Sub DecliningClosesAndRestartsXam()
         Using sandbox As New Sandbox
             Dim host As String = LayOut(sandbox, "txt/a.txt")
-            Using run = Start(sandbox, host, "update.zip M 2.0.0.1 2024")
+            sandbox.SetMachineValue(InfoKey, "ProductVersion", "2.0.0.9")
+            Using run = Start(sandbox, host, "update.zip M 2.0.0.10 2024")
                 Decline(run)
             End Using
             Assert.Equal({"Xam24M_S.exe noupdate"}, sandbox.Started())
@@ -147,9 +148,10 @@ Public Class PackageTests
     <Fact>
     Public Sub EachOverwriteChoiceAppliesToItsFile()
         Using sandbox As New Sandbox
-            Dim host As String = LayOut(sandbox, "template/a.doc", "template/b.doc", "txt/c.txt", "txt/d.txt", "txt/e.txt")
+            Dim host As String = LayOut(sandbox, "template/a.doc", "template/b.doc", "txt/c.txt", "txt/d.txt", "txt/e.txt", "template/sub/f.doc")
             Dim a = Existing(sandbox, "Template/a.doc"), b = Existing(sandbox, "Template/b.doc")
             Dim c = Existing(sandbox, "Data/txt/c.txt"), d = Existing(sandbox, "Data/txt/d.txt"), e = Existing(sandbox, "Data/txt/e.txt")
+            Dim f = Existing(sandbox, "Template/sub/f.doc")
             Using run = Start(sandbox, host, "update.zip M 2.0.0.1 2024")
                 StartUpdate(run)
                 run.Press(OverwriteTitle, "Return")
@@ -170,6 +172,8 @@ Public Class PackageTests
                 Assert.Equal("new txt/" & Path.GetFileName(later), File.ReadAllText(later))
                 Assert.Equal("old", File.ReadAllText(later & ".001"))
             Next
+            Assert.Equal("new template/sub/f.doc", File.ReadAllText(f))
+            Assert.Equal("old", File.ReadAllText(f & ".001"))
         End Using
     End Sub
 
