@@ -28,7 +28,7 @@ Public Class frmOverwrite
     ''' Every close is refused until a button sets bFinished, so the dialog only ends with
     ''' pb_sResult set.
     ''' </summary>
-    Private Sub frmAgreement_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
+    Private Sub frmOverwrite_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
         If bFinished Then
             e.Cancel = False
         Else
@@ -36,7 +36,7 @@ Public Class frmOverwrite
         End If
     End Sub
 
-    Private Sub frmAgreement_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub frmOverwrite_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Me.Text = MY_TITLE & " " & Me.Text
         lblMessage.Text = sMessage
 
