@@ -142,7 +142,7 @@ Public Class frmConfirm2nd
                         If Path.GetExtension(entry.FileName).ToLower = ".mdb" Then
 
                             '特別なファイルはそのまま解凍
-                            sPath = DBDIR_PATH & IsAppendSeparator(DBDIR_PATH)
+                            sPath = DBDIR_PATH & SeparatorToAppend(DBDIR_PATH)
                             entry.Extract(sPath, ExtractExistingFileAction.OverwriteSilently)
                             bMdbExist = True
 
@@ -152,13 +152,13 @@ Public Class frmConfirm2nd
                             entry.FileName = entry.FileName.Substring("template/".Length)
                             ' The "template/" prefix has been stripped, so "template/a/b.doc" is
                             ' written as TEMPDIR_PATH\a\b.doc.
-                            sPath = TEMPDIR_PATH & IsAppendSeparator(TEMPDIR_PATH) & Path.GetDirectoryName(entry.FileName).Replace("/", Path.DirectorySeparatorChar)
+                            sPath = TEMPDIR_PATH & SeparatorToAppend(TEMPDIR_PATH) & Path.GetDirectoryName(entry.FileName).Replace("/", Path.DirectorySeparatorChar)
 
                             ' Entries whose folder or file resolves outside the template root are
                             ' skipped but counted. The data and program branches check only the
                             ' folder.
-                            If Not IsUnderFolder(TEMPDIR_PATH & IsAppendSeparator(TEMPDIR_PATH), sPath) OrElse
-                                    Not IsUnderFolder(TEMPDIR_PATH & IsAppendSeparator(TEMPDIR_PATH), Path.Combine(sPath, Path.GetFileName(entry.FileName))) Then
+                            If Not IsUnderFolder(TEMPDIR_PATH & SeparatorToAppend(TEMPDIR_PATH), sPath) OrElse
+                                    Not IsUnderFolder(TEMPDIR_PATH & SeparatorToAppend(TEMPDIR_PATH), Path.Combine(sPath, Path.GetFileName(entry.FileName))) Then
                                 nExtractCount += 1
                                 Continue For
                             End If
@@ -199,9 +199,9 @@ Public Class frmConfirm2nd
                                 (1 = InStr(entry.FileName.ToLower, "voice/")) Then
 
                             'データディレクトリ
-                            sPath = DATADIR_PATH & IsAppendSeparator(DATADIR_PATH) & Path.GetDirectoryName(entry.FileName).Replace("/", Path.DirectorySeparatorChar)
+                            sPath = DATADIR_PATH & SeparatorToAppend(DATADIR_PATH) & Path.GetDirectoryName(entry.FileName).Replace("/", Path.DirectorySeparatorChar)
 
-                            If Not IsUnderFolder(DATADIR_PATH & IsAppendSeparator(DATADIR_PATH), sPath) Then
+                            If Not IsUnderFolder(DATADIR_PATH & SeparatorToAppend(DATADIR_PATH), sPath) Then
                                 nExtractCount += 1
                                 Continue For
                             End If
@@ -228,18 +228,18 @@ Public Class frmConfirm2nd
                         Else
 
                             'プログラムディレクトリ
-                            sPath = PGDIR_PATH & IsAppendSeparator(PGDIR_PATH) & Path.GetDirectoryName(entry.FileName).Replace("/", Path.DirectorySeparatorChar)
+                            sPath = PGDIR_PATH & SeparatorToAppend(PGDIR_PATH) & Path.GetDirectoryName(entry.FileName).Replace("/", Path.DirectorySeparatorChar)
 
                             ' Program files are always overwritten silently; the overwrite mode
                             ' and the prompt never apply here.
-                            If Not IsUnderFolder(PGDIR_PATH & IsAppendSeparator(PGDIR_PATH), sPath) Then
+                            If Not IsUnderFolder(PGDIR_PATH & SeparatorToAppend(PGDIR_PATH), sPath) Then
                                 nExtractCount += 1
                                 Continue For
                             End If
 
                             'プログラムでアップデートする実行ファイルは専用ディレクトリへ
                             If (Path.GetFileName(entry.FileName).ToLower = (Path.GetFileName(Application.ExecutablePath).ToLower)) Then
-                                sPath = sPath & IsAppendSeparator(sPath) & "ToDo\"
+                                sPath = sPath & SeparatorToAppend(sPath) & "ToDo\"
                                 bUpdateOwn = True
                             End If
 
@@ -258,7 +258,7 @@ Public Class frmConfirm2nd
                 ' caclsmdb.exe runs only when at least one .mdb was extracted, after all entries,
                 ' and is not waited for.
                 If bMdbExist Then
-                    Process.Start(PGDIR_PATH & IsAppendSeparator(PGDIR_PATH) & "caclsmdb.exe", MYSUBJECT_CD & " " & MYPRODUCT_YEAR)
+                    Process.Start(PGDIR_PATH & SeparatorToAppend(PGDIR_PATH) & "caclsmdb.exe", MYSUBJECT_CD & " " & MYPRODUCT_YEAR)
                 End If
 
             End Using

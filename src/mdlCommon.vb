@@ -44,8 +44,8 @@ Module mdlCommon
 	''' フォルダ名の末尾に'\'をつける
 	''' </summary>
 	''' <param name="sDir">フォルダ名</param>
-	''' <returns>変換されたフォルダ名</returns>
-	Public Function IsAppendSeparator(sDir As String) As String
+	''' <returns>末尾につける区切り文字（不要な場合は空文字）</returns>
+	Public Function SeparatorToAppend(sDir As String) As String
 		' Returns only the separator to append, not the joined path. For example, "C:\Data" gives
 		' "\", while "C:\Data\" and "" give "".
 		Dim sSep As String = ""

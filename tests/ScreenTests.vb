@@ -18,9 +18,9 @@ Public Class ScreenTests
 
     <Fact>
     Public Sub SeparatorIsAppendedOnlyToANonEmptyFolderWithoutOne()
-        Assert.Equal(Path.DirectorySeparatorChar.ToString(), IsAppendSeparator("/data"))
-        Assert.Equal("", IsAppendSeparator("/data/"))
-        Assert.Equal("", IsAppendSeparator(""))
+        Assert.Equal(Path.DirectorySeparatorChar.ToString(), SeparatorToAppend("/data"))
+        Assert.Equal("", SeparatorToAppend("/data/"))
+        Assert.Equal("", SeparatorToAppend(""))
     End Sub
 
 End Class
