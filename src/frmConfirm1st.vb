@@ -30,7 +30,7 @@ Public Class frmConfirm1st
     End Sub
 
     Private Sub frmConfirm1st_Load(sender As Object, e As EventArgs) Handles Me.Load
-        Me.Text = "Xamアップデート " & Me.Text
+        Me.Text = MY_TITLE & " " & Me.Text
         ' Copied only on Load, so set sResult before showing.
         txtMessage.Text = sResult
     End Sub

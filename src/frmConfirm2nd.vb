@@ -46,7 +46,7 @@ Public Class frmConfirm2nd
 
         'OwnerのFormVisibleをメインフォームから変更
         Me.Owner.Visible = False
-        Me.Text = "Xamアップデート " & Me.Text
+        Me.Text = MY_TITLE & " " & Me.Text
 
         Me.Activate()
 
@@ -80,7 +80,7 @@ Public Class frmConfirm2nd
 
         If Not bBusy Then
             'OKを押す前のキャンセルの場合
-            CType(Me.Owner, frmMain).sResult = "CANCEL"
+            CType(Me.Owner, frmMain).sResult = RESULT_CANCEL
             Me.bFinished = True
             Me.Close()
             Return
@@ -168,16 +168,16 @@ Public Class frmConfirm2nd
                             ' file alone, while an EVER choice stops all further prompts in the
                             ' template and data branches.
                             Select Case sOverwriteMode
-                                Case "OVERWRITE", "OVERWRITEEVER"
+                                Case MODE_OVERWRITE, MODE_OVERWRITEEVER
                                     'そのまま上書きモードの場合そのまま抽出
                                     entry.Extract(sPath, ExtractExistingFileAction.OverwriteSilently)
                                     Continue For
-                                Case "BACKUP", "BACKUPEVER"
+                                Case MODE_BACKUP, MODE_BACKUPEVER
                                     'バックアップモードの場合、一個バックアップをとる
                                     Call FileBackUp(Path.Combine(sPath, Path.GetFileName(entry.FileName)))
                                     entry.Extract(sPath, ExtractExistingFileAction.OverwriteSilently)
                                     Continue For
-                                Case "SKIP", "SKIPEVER"
+                                Case MODE_SKIP, MODE_SKIPEVER
                                     'スキップモードの場合、解凍しない
                                     entry.Extract(sPath, ExtractExistingFileAction.DoNotOverwrite)
                                     Continue For
@@ -207,16 +207,16 @@ Public Class frmConfirm2nd
                             End If
 
                             Select Case sOverwriteMode
-                                Case "OVERWRITE", "OVERWRITEEVER"
+                                Case MODE_OVERWRITE, MODE_OVERWRITEEVER
                                     'そのまま上書きモードの場合そのまま抽出
                                     entry.Extract(sPath, ExtractExistingFileAction.OverwriteSilently)
                                     Continue For
-                                Case "BACKUP", "BACKUPEVER"
+                                Case MODE_BACKUP, MODE_BACKUPEVER
                                     'バックアップモードの場合、一個バックアップをとる
                                     Call FileBackUp(Path.Combine(sPath, Path.GetFileName(entry.FileName)))
                                     entry.Extract(sPath, ExtractExistingFileAction.OverwriteSilently)
                                     Continue For
-                                Case "SKIP", "SKIPEVER"
+                                Case MODE_SKIP, MODE_SKIPEVER
                                     'スキップモードの場合、解凍しない
                                     entry.Extract(sPath, ExtractExistingFileAction.DoNotOverwrite)
                                     Continue For
@@ -278,7 +278,7 @@ Public Class frmConfirm2nd
                 'スルー
             End If
 
-            e.Result = "COMPLETE"
+            e.Result = RESULT_COMPLETE
 
 
         Catch ex As Exception
@@ -304,7 +304,7 @@ Public Class frmConfirm2nd
         'キャンセルの場合
         If e.Cancelled Then
             'メッセージ
-            MsgBox("キャンセルされました。", vbInformation Or vbOKOnly, "Xamアップデート")
+            MsgBox("キャンセルされました。", vbInformation Or vbOKOnly, MY_TITLE)
             'メッセージ送信→抽出処理
             Me.lblCaption.Text = "アップデートを開始します。" & vbCrLf &
                                     "アップデートする合計サイズによって時間がかかる場合がございます。" & vbCrLf &
@@ -324,18 +324,18 @@ Public Class frmConfirm2nd
         '終了した場合
         Select Case e.Result.ToString
             ' Progress1Show(1, 1) shows a remaining time of 00:00:00.
-            Case "COMPLETE"
+            Case RESULT_COMPLETE
                 '完了表示
                 Invoke(New Progress1ShowDelegate(AddressOf Progress1Show), 1, 1)
                 'メッセージ
-                MsgBox("アップデート完了しました。", vbInformation Or vbOKOnly, "Xamアップデート")
+                MsgBox("アップデート完了しました。", vbInformation Or vbOKOnly, MY_TITLE)
                 'OKで終了
-                CType(Me.Owner, frmMain).sResult = "OK"
+                CType(Me.Owner, frmMain).sResult = RESULT_OK
             Case Else
                 'メッセージ
-                MsgBox(e.Result.ToString, vbExclamation Or vbOKOnly, "Xamアップデート")
+                MsgBox(e.Result.ToString, vbExclamation Or vbOKOnly, MY_TITLE)
                 'ERROR（＝ＯＫ）で終了
-                CType(Me.Owner, frmMain).sResult = "ERROR"
+                CType(Me.Owner, frmMain).sResult = RESULT_ERROR
         End Select
 
         bFinished = True
@@ -403,32 +403,32 @@ Public Class frmConfirm2nd
                 ' pb_sResult is read after the dialog closes; an unmatched value leaves the
                 ' entry's action unchanged.
                 Select Case pb_sResult
-                    Case "OVERWRITE"
+                    Case MODE_OVERWRITE
                         e.CurrentEntry.ExtractExistingFile =
                                 ExtractExistingFileAction.OverwriteSilently
-                    Case "OVERWRITEEVER"
-                        sOverwriteMode = "OVERWRITEEVER"
+                    Case MODE_OVERWRITEEVER
+                        sOverwriteMode = MODE_OVERWRITEEVER
                         e.CurrentEntry.ExtractExistingFile =
                                 ExtractExistingFileAction.OverwriteSilently
-                    Case "BACKUP"
+                    Case MODE_BACKUP
                         Call FileBackUp(sPath)
                         e.CurrentEntry.ExtractExistingFile =
                                 ExtractExistingFileAction.OverwriteSilently
-                    Case "BACKUPEVER"
-                        sOverwriteMode = "BACKUPEVER"
+                    Case MODE_BACKUPEVER
+                        sOverwriteMode = MODE_BACKUPEVER
                         Call FileBackUp(sPath)
                         e.CurrentEntry.ExtractExistingFile =
                                 ExtractExistingFileAction.OverwriteSilently
-                    Case "SKIP"
+                    Case MODE_SKIP
                         e.CurrentEntry.ExtractExistingFile =
                                 ExtractExistingFileAction.DoNotOverwrite
-                    Case "SKIPEVER"
-                        sOverwriteMode = "SKIPEVER"
+                    Case MODE_SKIPEVER
+                        sOverwriteMode = MODE_SKIPEVER
                         e.CurrentEntry.ExtractExistingFile =
                                 ExtractExistingFileAction.DoNotOverwrite
                     ' bIsCancel stops the loop before the next entry, and the run ends as
                     ' cancelled.
-                    Case "CANCEL"
+                    Case RESULT_CANCEL
                         bIsCancel = True
                         e.Cancel = True
                 End Select

@@ -45,7 +45,7 @@ Public Class frmMain
             Dim sXamexe As String = Path.Combine(PGDIR_PATH, "Xam" & MYPRODUCT_YEAR.Substring(2, 2) & MYSUBJECT_CD & "_S.exe")
             Dim sArg As String = " noupdate"
             If bBootDone Then
-                MsgBox("Xam" & MYPRODUCT_YEAR & MYSUBJECT_NAMEJ & "を起動します。", MsgBoxStyle.Information, "Xamアップデート")
+                MsgBox("Xam" & MYPRODUCT_YEAR & MYSUBJECT_NAMEJ & "を起動します。", MsgBoxStyle.Information, MY_TITLE)
                 System.Diagnostics.Process.Start(sXamexe, sArg)
             End If
         End If
@@ -64,7 +64,7 @@ Public Class frmMain
     End Sub
 
     Private Sub frmMain_Load(sender As Object, e As EventArgs) Handles MyBase.Load
-        Me.Text = "Xamアップデート"
+        Me.Text = MY_TITLE
         Dim msg As String = "アップデートできません。"
 
         Try
@@ -127,9 +127,9 @@ Public Class frmMain
             '他のプログラムの起動中は不可
             Dim wsMutex As System.Threading.Mutex
             Try
-                wsMutex = New System.Threading.Mutex(False, "Global\Xam" & MYPRODUCT_YEAR & "RebuildDB.exe")
+                wsMutex = New System.Threading.Mutex(False, "Global\Xam" & MYPRODUCT_YEAR & REBUILDDB_TOOL)
             Catch ex As ApplicationException
-                MsgBox("データベース再構築プログラムの起動中はアップデートできません。", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "Xamアップデート")
+                MsgBox("データベース再構築プログラムの起動中はアップデートできません。", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, MY_TITLE)
                 bFinished = True
                 Close()
                 Exit Sub
@@ -142,16 +142,16 @@ Public Class frmMain
                 wsMutex.ReleaseMutex()
             Else
                 wsMutex.Close()
-                MsgBox("データベース再構築プログラムの起動中はアップデートできません。", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "Xamアップデート")
+                MsgBox("データベース再構築プログラムの起動中はアップデートできません。", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, MY_TITLE)
                 bFinished = True
                 Close()
                 Exit Sub
             End If
             wsMutex.Close()
             Try
-                wsMutex = New System.Threading.Mutex(False, "Global\Xam" & MYPRODUCT_YEAR & "RebuildDB2.exe")
+                wsMutex = New System.Threading.Mutex(False, "Global\Xam" & MYPRODUCT_YEAR & REBUILDDB_TOOL2)
             Catch ex As ApplicationException
-                MsgBox("データベース再構築プログラムの起動中はアップデートできません。", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "Xamアップデート")
+                MsgBox("データベース再構築プログラムの起動中はアップデートできません。", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, MY_TITLE)
                 bFinished = True
                 Close()
                 Exit Sub
@@ -161,7 +161,7 @@ Public Class frmMain
                 wsMutex.ReleaseMutex()
             Else
                 wsMutex.Close()
-                MsgBox("データベース再構築プログラムの起動中はアップデートできません。", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "Xamアップデート")
+                MsgBox("データベース再構築プログラムの起動中はアップデートできません。", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, MY_TITLE)
                 bFinished = True
                 Close()
                 Exit Sub
@@ -170,7 +170,7 @@ Public Class frmMain
             Try
                 wsMutex = New System.Threading.Mutex(False, "Global\WebUpdate")
             Catch ex As ApplicationException
-                MsgBox("Webアップデートの起動中はアップデートできません。", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "Xamアップデート")
+                MsgBox("Webアップデートの起動中はアップデートできません。", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, MY_TITLE)
                 bFinished = True
                 Close()
                 Exit Sub
@@ -179,7 +179,7 @@ Public Class frmMain
                 wsMutex.ReleaseMutex()
             Else
                 wsMutex.Close()
-                MsgBox("Webアップデートの起動中はアップデートできません。", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "Xamアップデート")
+                MsgBox("Webアップデートの起動中はアップデートできません。", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, MY_TITLE)
                 bFinished = True
                 Close()
                 Exit Sub
@@ -188,7 +188,7 @@ Public Class frmMain
             Try
                 wsMutex = New System.Threading.Mutex(False, "Global\Xam" & MYPRODUCT_YEAR & MYSUBJECT_CD)
             Catch ex As ApplicationException
-                MsgBox("Xamが起動中です。Xamのプログラムをすべて終了してから実行してください。", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "Xamアップデート")
+                MsgBox("Xamが起動中です。Xamのプログラムをすべて終了してから実行してください。", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, MY_TITLE)
                 bFinished = True
                 Close()
                 Exit Sub
@@ -197,7 +197,7 @@ Public Class frmMain
                 wsMutex.ReleaseMutex()
             Else
                 wsMutex.Close()
-                MsgBox("Xamが起動中です。Xamのプログラムをすべて終了してから実行してください。", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "Xamアップデート")
+                MsgBox("Xamが起動中です。Xamのプログラムをすべて終了してから実行してください。", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, MY_TITLE)
                 bFinished = True
                 Close()
                 Exit Sub
@@ -266,7 +266,7 @@ Public Class frmMain
 
         If Not bBootDone Then
             'アップデートできない状態
-            MsgBox(msg, MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "Xamアップデート")
+            MsgBox(msg, MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, MY_TITLE)
             bFinished = True
             Close()
         End If
@@ -274,7 +274,7 @@ Public Class frmMain
 
     Private Sub btnExit_Click(sender As Object, e As EventArgs) Handles btnExit.Click
         ' bBootDone stays True on this path, so FormClosed still restarts the application.
-        If MsgBox("アップデートせずに終了しますか？", MsgBoxStyle.Question + MsgBoxStyle.YesNo, "Xamアップデート") = MsgBoxResult.Yes Then
+        If MsgBox("アップデートせずに終了しますか？", MsgBoxStyle.Question + MsgBoxStyle.YesNo, MY_TITLE) = MsgBoxResult.Yes Then
             bFinished = True
             Close()
         End If
@@ -287,7 +287,7 @@ Public Class frmMain
         Me.Visible = True
 
         ' Only the result "OK" ends the updater; any other result leaves this form open.
-        If sResult = "OK" Then
+        If sResult = RESULT_OK Then
             bFinished = True
             Close()
         End If
