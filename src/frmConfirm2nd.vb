@@ -124,9 +124,9 @@ Public Class frmConfirm2nd
                 nExtractTotal = zip.Entries.Count
                 nExtractCount = 0
 
-                For i As Long = 0 To zip.Entries.Count - 1
+                For i As Integer = 0 To zip.Entries.Count - 1
 
-                    Dim entry As ZipEntry = zip.Entries.ElementAtOrDefault(CInt(i))
+                    Dim entry As ZipEntry = zip.Entries.ElementAtOrDefault(i)
 
                     If ((worker.CancellationPending Or bIsCancel)) Then
                         e.Cancel = True
@@ -282,7 +282,7 @@ Public Class frmConfirm2nd
 
 
         Catch ex As Exception
-            e.Result = ex.Message.ToString
+            e.Result = ex.Message
 
         End Try
 

@@ -2,7 +2,6 @@ Imports System.IO
 Imports System.Windows.Forms
 Imports Microsoft.Win32
 Imports Ionic.Zip
-Imports System.Threading.Thread
 
 Public Class frmMain
     Private bFinished As Boolean = False
@@ -68,14 +67,12 @@ Public Class frmMain
         Dim msg As String = "アップデートできません。"
 
         Try
-            Dim app As My.MyApplication = My.Application
-
             ' Fewer than four arguments throws here, and the outer Catch then leaves bBootDone
             ' False, so the failure message is shown.
-            SAVE_ZIPNAME = Path.Combine(Application.StartupPath, app.CommandLineArgs(0))
-            MYSUBJECT_CD = app.CommandLineArgs(1)
-            MYPRODUCT_VER = app.CommandLineArgs(2)
-            MYPRODUCT_YEAR = app.CommandLineArgs(3)
+            SAVE_ZIPNAME = Path.Combine(Application.StartupPath, My.Application.CommandLineArgs(0))
+            MYSUBJECT_CD = My.Application.CommandLineArgs(1)
+            MYPRODUCT_VER = My.Application.CommandLineArgs(2)
+            MYPRODUCT_YEAR = My.Application.CommandLineArgs(3)
             ' Any year that is not four characters becomes "0000", so the later Substring(2, 2)
             ' calls stay in range.
             If MYPRODUCT_YEAR.Length <> 4 Then
@@ -121,8 +118,6 @@ Public Class frmMain
                     MYSUBJECT_NAME = "General"
                     MYSUBJECT_NAMEJ = "総合"
             End Select
-
-            app = Nothing
 
             '他のプログラムの起動中は不可
             Dim wsMutex As System.Threading.Mutex

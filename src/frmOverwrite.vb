@@ -49,7 +49,7 @@ Public Class frmOverwrite
         ' dialog.
         Application.UseWaitCursor = (Not Application.UseWaitCursor)
 
-        pb_sResult = CStr(IIf(chkEver.Checked = True, MODE_OVERWRITEEVER, MODE_OVERWRITE))
+        pb_sResult = If(chkEver.Checked, MODE_OVERWRITEEVER, MODE_OVERWRITE)
         ' This must come before Close, or FormClosing cancels the close.
         bFinished = True
         Me.Close()
@@ -58,7 +58,7 @@ Public Class frmOverwrite
     Private Sub btnBackup_Click(sender As Object, e As EventArgs) Handles btnBackup.Click
         Application.UseWaitCursor = (Not Application.UseWaitCursor)
 
-        pb_sResult = CStr(IIf(chkEver.Checked = True, MODE_BACKUPEVER, MODE_BACKUP))
+        pb_sResult = If(chkEver.Checked, MODE_BACKUPEVER, MODE_BACKUP)
         bFinished = True
         Me.Close()
     End Sub
@@ -66,7 +66,7 @@ Public Class frmOverwrite
     Private Sub btnSkip_Click(sender As Object, e As EventArgs) Handles btnSkip.Click
         Application.UseWaitCursor = (Not Application.UseWaitCursor)
 
-        pb_sResult = CStr(IIf(chkEver.Checked = True, MODE_SKIPEVER, MODE_SKIP))
+        pb_sResult = If(chkEver.Checked, MODE_SKIPEVER, MODE_SKIP)
         bFinished = True
         Me.Close()
     End Sub
