@@ -143,7 +143,7 @@ Public Class frmXamUpdate
 
 
             'コピー先のチェック
-            Dim rkey_InstallDir As String = "HKEY_LOCAL_MACHINE\SOFTWARE\LANRILOR\XAM20" & _
+            Dim rkey_Product As String = "HKEY_LOCAL_MACHINE\SOFTWARE\LANRILOR\XAM20" & _
                 pvs_Product.Substring(3, 2) & "\" & _
                 {"English", _
                        "Mathematics", _
@@ -162,7 +162,7 @@ Public Class frmXamUpdate
             ' GetValue returns Nothing when the key is absent and the empty default when only the
             ' value is, so both count as not installed.
             pvs_DstPath = CStr(My.Computer.Registry.GetValue( _
-                rkey_InstallDir, "InstallDir", ""))
+                rkey_Product, "InstallDir", ""))
             If String.IsNullOrEmpty(pvs_DstPath) Then
                 bln_NotExistInstalledXam = True
                 Exit Try
@@ -172,7 +172,7 @@ Public Class frmXamUpdate
                 pvs_DstPath = pvs_DstPath.Substring(0, pvs_DstPath.Length - 1)
 
             pvs_DstPathTMPL = CStr(My.Computer.Registry.GetValue( _
-                rkey_InstallDir, "TempDir", ""))
+                rkey_Product, "TempDir", ""))
             If String.IsNullOrEmpty(pvs_DstPathTMPL) Then
                 bln_NotExistInstalledXam = True
                 Exit Try
@@ -181,7 +181,7 @@ Public Class frmXamUpdate
                 pvs_DstPathTMPL = pvs_DstPathTMPL.Substring(0, pvs_DstPathTMPL.Length - 1)
 
             pvs_DstPathDB = CStr(My.Computer.Registry.GetValue( _
-                rkey_InstallDir, "DatabaseDir", ""))
+                rkey_Product, "DatabaseDir", ""))
             If String.IsNullOrEmpty(pvs_DstPathDB) Then
                 bln_NotExistInstalledXam = True
                 Exit Try
@@ -323,10 +323,10 @@ Public Class frmXamUpdate
     ''' exist.
     ''' </summary>
     Private Sub DirectoryCopy(ByVal sSrcPath As String, ByVal sDstPath As String)
-        ' diCopyTo always points at the installation folder, even in recursive calls, so every
-        ' folder this creates takes the installation folder's attributes rather than those of its
-        ' source.
-        Dim diCopyTo As New DirectoryInfo(pvs_DstPath)
+        ' diInstallDir is the installation folder, also in recursive calls and for the template and
+        ' database folders, so every folder this creates takes its attributes rather than those of
+        ' its source.
+        Dim diInstallDir As New DirectoryInfo(pvs_DstPath)
         Dim diCopyFrom As New DirectoryInfo(sSrcPath)
         Dim diCopyTarget As New DirectoryInfo(sDstPath)
         '移動先が存在しなかったらフォルダを作成
@@ -334,7 +334,7 @@ Public Class frmXamUpdate
             diCopyTarget.Create()
             ' Mono keeps the state read by Exists until Refresh; setting Attributes needs the new folder.
             diCopyTarget.Refresh()
-            diCopyTarget.Attributes = diCopyTo.Attributes
+            diCopyTarget.Attributes = diInstallDir.Attributes
         End If
         'コピー元内の全てのファイルを移動先にコピー（上書き許可）
         For Each fiCopyFrom As FileInfo In diCopyFrom.GetFiles()
