@@ -128,7 +128,7 @@ Public Class frmConfirm2nd
 
                     Dim entry As ZipEntry = zip.Entries.ElementAtOrDefault(i)
 
-                    If ((worker.CancellationPending Or bIsCancel)) Then
+                    If worker.CancellationPending Or bIsCancel Then
                         e.Cancel = True
                         Exit Sub
                     End If
